@@ -739,9 +739,12 @@ Public Class CANCtrl
 
         reg(0) = &HFF00S
 
+        ' Marked pending before the write, since the confirming status frame can arrive before
+        ' the write returns.
+        closeSignal = True
         result = MyBase.WriteMultipleRegisters_Sync(0, 8, reg)
-        If result = 0 Then
-            closeSignal = True
+        If result <> 0 Then
+            closeSignal = False
         End If
     End Sub
     ''' <summary>
