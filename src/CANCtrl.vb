@@ -651,14 +651,14 @@ Public Class CANCtrl
         ' Once open, the configuration is not sent again. Changes made to Config after Open reach
         ' the device only through a later Open after a confirmed Close, or through
         ' WriteHardwareConfig.
-        If IamOpened Then
+        If IamOpened AndAlso Not closeSignal Then
             Return True
         End If
 
         ' Blocks the calling thread while a Close the device accepted is still unconfirmed. It
         ' ends when the status frame handled in PC_Slave_WriteMultipleRegisters clears
-        ' closeSignal, or when a reset above clears it. If no Close is pending, it passes straight
-        ' through.
+        ' closeSignal and IamOpened, or when a reset above clears it, and the configuration is
+        ' then sent again. If no Close is pending, it passes straight through.
         Do
         Loop While closeSignal
 
@@ -1740,8 +1740,11 @@ Public Class CANCtrl
         ' The binder lets only ConfigTag be resolved. Any other type name in the stream throws
         ' SerializationException before an object of that type is created.
         OneLineFormatter.Binder = New ConfigTagBinder()
-        Config = OneLineFormatter.Deserialize(DataFile)
-        DataFile.Close()
+        Try
+            Config = OneLineFormatter.Deserialize(DataFile)
+        Finally
+            DataFile.Close()
+        End Try
     End Sub
     Sub Save(ByVal FileName As String)
         Dim DataFile As FileStream

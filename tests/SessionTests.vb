@@ -52,6 +52,23 @@ Public Class SessionTests
             hold.Set()
             Assert.True(WaitFor(Function() Not c.IsOpen()))
 
+            ' An Open before the confirmation arrives waits for it, then opens and configures again.
+            Assert.True(c.Open())
+            hold.Reset()
+            device.Push(0, New Int16(7) {})
+            c.Close()
+            Dim reports As Integer = 0
+            AddHandler c.Report_CANBUS_Error, Sub() Interlocked.Increment(reports)
+            Dim reopened As Task(Of Boolean) = Task.Run(Function() c.Open())
+            Thread.Sleep(50)
+            hold.Set()
+            Assert.True(reopened.Wait(5000) AndAlso reopened.Result)
+            Assert.True(WaitFor(Function() reports = 1))
+            Assert.True(c.IsOpen())
+            Assert.Equal(1S, device.Register(310))
+            c.Close()
+            Assert.True(WaitFor(Function() Not c.IsOpen()))
+
             c.BaudRate = 125000
             Assert.True(c.Open())
             ' 125000 = &H1E848, sent again by the second Open.
