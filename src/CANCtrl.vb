@@ -2018,24 +2018,24 @@ Public Class CANCtrl
             Next i
             RaiseEvent Receive_CANBUS_Frames(FrameQty, CANID, Remote, FrameDataLen, FrameData, timestamp)
         ElseIf address = 0 AndAlso quantity = 4 Then
-            Dim USBBusOFF As Boolean
-            Dim USBRxdBufferOverFlow As Boolean
-            Dim PCWatchdogOverFlow As Boolean
-            Dim HWCanBufOverFlow As Boolean
-            Dim DeviceCOMFault As Byte
-            Dim CANBusOFF As Byte
-            Dim Response As Byte
+            Dim BusOFF As Boolean
+            Dim CANBUS_Rxd_Overflow As Boolean
+            Dim PC_txd_Overflow As Boolean
+            Dim HW_Memory4CANRxd_Overflow As Boolean
+            Dim TxErrCount As Byte
+            Dim DeviceCOMFaultFlag As Byte
+            Dim RxErrCount As Byte
 
             ' In the status layout, register 1 is split into high and low bytes. Register 2
             ' carries a high byte plus flag bits 0-3, and register 3 is compared below to confirm
             ' a pending Close.
-            DeviceCOMFault = (registers(1) >> 8) And &HFF
-            Response = registers(1) And &HFF
-            CANBusOFF = (registers(2) >> 8) And &HFF
-            USBBusOFF = IIf((registers(2) And 1) = 1, True, False)
-            USBRxdBufferOverFlow = IIf((registers(2) And 2) = 2, True, False)
-            PCWatchdogOverFlow = IIf((registers(2) And 4) = 4, True, False)
-            HWCanBufOverFlow = IIf((registers(2) And 8) = 8, True, False)
+            TxErrCount = (registers(1) >> 8) And &HFF
+            RxErrCount = registers(1) And &HFF
+            DeviceCOMFaultFlag = (registers(2) >> 8) And &HFF
+            BusOFF = IIf((registers(2) And 1) = 1, True, False)
+            CANBUS_Rxd_Overflow = IIf((registers(2) And 2) = 2, True, False)
+            PC_txd_Overflow = IIf((registers(2) And 4) = 4, True, False)
+            HW_Memory4CANRxd_Overflow = IIf((registers(2) And 8) = 8, True, False)
             ' This is the only place a Close is confirmed. Both flags drop together, which ends
             ' the wait loop in Open and makes IsOpen return False. Until such a frame arrives,
             ' IamOpened stays True after Close.
@@ -2044,11 +2044,7 @@ Public Class CANCtrl
                 IamOpened = False
             End If
 
-            ' Arguments bind by position, not by name. Response goes to RxErrCount, the high byte
-            ' of register 1 to TxErrCount, and register 2 bits 0, 1, 2 and 3 to BusOFF,
-            ' CANBUS_Rxd_Overflow, PC_txd_Overflow and HW_Memory4CANRxd_Overflow. The high byte of
-            ' register 2 goes to DeviceCOMFaultFlag.
-            RaiseEvent Report_CANBUS_Error(Response, DeviceCOMFault, USBBusOFF, USBRxdBufferOverFlow, PCWatchdogOverFlow, HWCanBufOverFlow, CANBusOFF)
+            RaiseEvent Report_CANBUS_Error(RxErrCount, TxErrCount, BusOFF, CANBUS_Rxd_Overflow, PC_txd_Overflow, HW_Memory4CANRxd_Overflow, DeviceCOMFaultFlag)
         End If
 
     End Sub
