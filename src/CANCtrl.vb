@@ -1454,7 +1454,7 @@ Public Class CANCtrl
         Config.EnableTerminatorResistor = IIf(Enable, 1, 0)
     End Sub
     Function GetTerminator() As Boolean
-        Return IIf(Config.EnableTerminatorResistor, True, False)
+        Return Config.EnableTerminatorResistor <> 0
     End Function
     '
     Sub SetRxWatchdogDLC(ByVal DeviceNo As Byte, ByVal Len As Byte)
@@ -1976,7 +1976,7 @@ Public Class CANCtrl
                 ' The DLC comes from 4 bits, so it can read up to 15. The data array then gets
                 ' that many entries, but only the first 8 are filled from registers 3 to 6.
                 FrameDataLen(i) = registers(8 * i + 2) And &HF
-                Remote(i) = IIf(((registers(8 * i + 2) And &H8000)) <> 0, True, False)
+                Remote(i) = (registers(8 * i + 2) And &H8000) <> 0
                 If Remote(i) Then
                     ' Remote frames always get an empty data array whatever the DLC bits hold.
                     ' FrameDataLen - 1 is then -1, which ReDim turns into a zero-length array.
@@ -2032,10 +2032,10 @@ Public Class CANCtrl
             TxErrCount = (registers(1) >> 8) And &HFF
             RxErrCount = registers(1) And &HFF
             DeviceCOMFaultFlag = (registers(2) >> 8) And &HFF
-            BusOFF = IIf((registers(2) And 1) = 1, True, False)
-            CANBUS_Rxd_Overflow = IIf((registers(2) And 2) = 2, True, False)
-            PC_txd_Overflow = IIf((registers(2) And 4) = 4, True, False)
-            HW_Memory4CANRxd_Overflow = IIf((registers(2) And 8) = 8, True, False)
+            BusOFF = (registers(2) And 1) = 1
+            CANBUS_Rxd_Overflow = (registers(2) And 2) = 2
+            PC_txd_Overflow = (registers(2) And 4) = 4
+            HW_Memory4CANRxd_Overflow = (registers(2) And 8) = 8
             ' This is the only place a Close is confirmed. Both flags drop together, which ends
             ' the wait loop in Open and makes IsOpen return False. Until such a frame arrives,
             ' IamOpened stays True after Close.
