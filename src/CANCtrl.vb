@@ -832,7 +832,7 @@ Public Class CANCtrl
             Return CType(8, BiModbusRTU_M.Result)
         End If
         Dim reg(7) As Int16
-        Dim Reg_14 As UInt16
+        Dim RegValue As UInt16
         Static First As Boolean = True
         If First Then
             First = False
@@ -842,10 +842,10 @@ Public Class CANCtrl
         ' register 0 = &H4000 = 16384 and a low word of &H1234 = 4660.
         CANID = CANID And &H5FFFFFFF
         reg(0) = (CANID >> 16) And &HFFFF
-        Reg_14 = CANID And &HFFFF
+        RegValue = CANID And &HFFFF
         ' A low word of 32768 or more is stored as its negative Int16 counterpart. Example: &HABCD
         ' = 43981 becomes 43981 - 65536 = -21555.
-        reg(1) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+        reg(1) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         reg(2) = &H8000S
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8, reg)
         If CANtransmit <> Result.WriteQty_Out_Of_MasterBuffer Then
@@ -882,7 +882,7 @@ Public Class CANCtrl
         End If
         ' Allocates 8 * CAN_FrameQty + 1 registers; only the first 8 * CAN_FrameQty are sent.
         Dim reg(CAN_FrameQty * 8) As Int16
-        Dim Reg_14 As UInt16
+        Dim RegValue As UInt16
         Static First As Boolean = True
         If First Then
             First = False
@@ -891,8 +891,8 @@ Public Class CANCtrl
         For i As Integer = 0 To CAN_FrameQty - 1
             CANID(i) = CANID(i) And &H5FFFFFFF
             reg(0 + i * 8) = (CANID(i) >> 16) And &HFFFF
-            Reg_14 = CANID(i) And &HFFFF
-            reg(1 + i * 8) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+            RegValue = CANID(i) And &HFFFF
+            reg(1 + i * 8) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
             reg(2 + i * 8) = &H8000S
         Next i
 
@@ -927,7 +927,7 @@ Public Class CANCtrl
             Return CType(8, BiModbusRTU_M.Result)
         End If
         Dim reg(7) As Int16
-        Dim Reg14 As UInt16
+        Dim RegValue As UInt16
         Static First As Boolean = True
 
         If First Then
@@ -936,39 +936,39 @@ Public Class CANCtrl
 
         CANID = CANID And &H5FFFFFFF
         reg(0) = (CANID >> 16) And &HFFFF
-        Reg14 = CANID And &HFFFF
-        reg(1) = IIf(Reg14 >= 32768, Reg14 - 65536, Reg14)
+        RegValue = CANID And &HFFFF
+        reg(1) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         reg(2) = IIf(DLC > 8, 8, DLC)
         ' Example: DLC 3 and Data {&H11, &H22, &H33} give register 3 = &H2211 = 8721 and register
         ' 4 = &H33; registers 5 and 6 stay 0. An odd byte count leaves the high half of the last
         ' register 0.
         If DLC > 0 Then
-            Reg14 = Data(0)
+            RegValue = Data(0)
             If DLC > 1 Then
-                Reg14 = Data(0) + Data(1) * 256
+                RegValue = Data(0) + Data(1) * 256
             End If
-            reg(3) = IIf(Reg14 >= 32768, Reg14 - 65536, Reg14)
+            reg(3) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         End If
         If DLC > 2 Then
-            Reg14 = Data(2)
+            RegValue = Data(2)
             If DLC > 3 Then
-                Reg14 = Data(2) + Data(3) * 256
+                RegValue = Data(2) + Data(3) * 256
             End If
-            reg(4) = IIf(Reg14 >= 32768, Reg14 - 65536, Reg14)
+            reg(4) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         End If
         If DLC > 4 Then
-            Reg14 = Data(4)
+            RegValue = Data(4)
             If DLC > 5 Then
-                Reg14 = Data(4) + Data(5) * 256
+                RegValue = Data(4) + Data(5) * 256
             End If
-            reg(5) = IIf(Reg14 >= 32768, Reg14 - 65536, Reg14)
+            reg(5) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         End If
         If DLC > 6 Then
-            Reg14 = Data(6)
+            RegValue = Data(6)
             If DLC > 7 Then
-                Reg14 = Data(6) + Data(7) * 256
+                RegValue = Data(6) + Data(7) * 256
             End If
-            reg(6) = IIf(Reg14 >= 32768, Reg14 - 65536, Reg14)
+            reg(6) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         End If
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8, reg)
         If CANtransmit <> Result.WriteQty_Out_Of_MasterBuffer Then
@@ -1000,7 +1000,7 @@ Public Class CANCtrl
             Return CType(8, BiModbusRTU_M.Result)
         End If
         Dim reg(CAN_FrameQty * 8) As Int16
-        Dim Reg_14 As UInt16
+        Dim RegValue As UInt16
         Static First As Boolean = True
         If First Then
             First = False
@@ -1008,36 +1008,36 @@ Public Class CANCtrl
         For i As Integer = 0 To CAN_FrameQty - 1
             CANID(i) = CANID(i) And &H5FFFFFFF
             reg(0 + i * 8) = (CANID(i) >> 16) And &HFFFF
-            Reg_14 = CANID(i) And &HFFFF
-            reg(1 + i * 8) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+            RegValue = CANID(i) And &HFFFF
+            reg(1 + i * 8) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
             reg(2 + i * 8) = IIf(DLC(i) > 8, 8, DLC(i))
             If DLC(i) > 0 Then
-                Reg_14 = Data(i)(0)
+                RegValue = Data(i)(0)
                 If DLC(i) > 1 Then
-                    Reg_14 = Data(i)(0) + Data(i)(1) * 256
+                    RegValue = Data(i)(0) + Data(i)(1) * 256
                 End If
-                reg(3 + i * 8) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+                reg(3 + i * 8) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
             End If
             If DLC(i) > 2 Then
-                Reg_14 = Data(i)(2)
+                RegValue = Data(i)(2)
                 If DLC(i) > 3 Then
-                    Reg_14 = Data(i)(2) + Data(i)(3) * 256
+                    RegValue = Data(i)(2) + Data(i)(3) * 256
                 End If
-                reg(4 + i * 8) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+                reg(4 + i * 8) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
             End If
             If DLC(i) > 4 Then
-                Reg_14 = Data(i)(4)
+                RegValue = Data(i)(4)
                 If DLC(i) > 5 Then
-                    Reg_14 = Data(i)(4) + Data(i)(5) * 256
+                    RegValue = Data(i)(4) + Data(i)(5) * 256
                 End If
-                reg(5 + i * 8) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+                reg(5 + i * 8) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
             End If
             If DLC(i) > 6 Then
-                Reg_14 = Data(i)(6)
+                RegValue = Data(i)(6)
                 If DLC(i) > 7 Then
-                    Reg_14 = Data(i)(6) + Data(i)(7) * 256
+                    RegValue = Data(i)(6) + Data(i)(7) * 256
                 End If
-                reg(6 + i * 8) = IIf(Reg_14 >= 32768, Reg_14 - 65536, Reg_14)
+                reg(6 + i * 8) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
             End If
         Next i
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8 * CAN_FrameQty, reg)
@@ -1651,10 +1651,10 @@ Public Class CANCtrl
         ' Unlike CANtransmit, there is no IamOpened check. Each device's slot follows the slots of
         ' all lower-numbered devices, sized by their length code: codes 0 and 1 take one register,
         ' code 2 two and code 3 four.
-        Dim Reg_4 As UInt16
+        Dim SlotOffset As UInt16
         Dim reg(3) As Int16
 
-        Reg_4 = 0
+        SlotOffset = 0
         If DeviceNo >= 8 Then
             MsgBox("Error Device Number, Device Number only be 0 to 7", MsgBoxStyle.Information, "Error in Tx Watchdog")
             ' DeviceNo 8 or more shows a message and returns ReadWrite_Reg_Qty_Over_147 without
@@ -1667,19 +1667,19 @@ Public Class CANCtrl
         If DeviceNo >= 1 Then
             For i As Integer = 0 To DeviceNo - 1
                 If (Config.TxWatchdog_CAN_DLC_Pos_ByteQty(i) And &H3) = 0 Then
-                    Reg_4 += 2
+                    SlotOffset += 2
                 ElseIf (Config.TxWatchdog_CAN_DLC_Pos_ByteQty(i) And &H3) = 1 Then
-                    Reg_4 += 2
+                    SlotOffset += 2
                 ElseIf (Config.TxWatchdog_CAN_DLC_Pos_ByteQty(i) And &H3) = 2 Then
-                    Reg_4 += 4
+                    SlotOffset += 4
                 ElseIf (Config.TxWatchdog_CAN_DLC_Pos_ByteQty(i) And &H3) = 3 Then
-                    Reg_4 += 8
+                    SlotOffset += 8
                 End If
             Next i
         Else
-            Reg_4 = 0
+            SlotOffset = 0
         End If
-        Reg_4 = System.Math.Round(Reg_4 / 2)
+        SlotOffset = System.Math.Round(SlotOffset / 2)
         ' Value bytes go lower index into the low half of each register. Value must hold 1, 2, 4
         ' or 8 bytes to match the device's code. Example: code 1 with Value {&H34, &H12} writes
         ' &H1234 = 4660.
@@ -1691,14 +1691,14 @@ Public Class CANCtrl
                 Data = Value(0) + (CUShort(Value(1)) << 8)
             End If
             reg(0) = IIf(Data >= 32768, Data - 65536, Data)
-            SetTxWatchdogV = MyBase.WriteMultipleRegisters(Reg_4, 1, reg)
+            SetTxWatchdogV = MyBase.WriteMultipleRegisters(SlotOffset, 1, reg)
         ElseIf (Config.TxWatchdog_CAN_DLC_Pos_ByteQty(DeviceNo) And &H3) = 2 Then
             Dim Data As UInt16
             Data = Value(0) + (CUShort(Value(1)) << 8)
             reg(0) = IIf(Data >= 32768, Data - 65536, Data)
             Data = Value(2) + (CUShort(Value(3)) << 8)
             reg(1) = IIf(Data >= 32768, Data - 65536, Data)
-            SetTxWatchdogV = MyBase.WriteMultipleRegisters(Reg_4, 2, reg)
+            SetTxWatchdogV = MyBase.WriteMultipleRegisters(SlotOffset, 2, reg)
         ElseIf (Config.TxWatchdog_CAN_DLC_Pos_ByteQty(DeviceNo) And &H3) = 3 Then
             Dim Data As UInt16
             Data = Value(0) + (CUShort(Value(1)) << 8)
@@ -1709,7 +1709,7 @@ Public Class CANCtrl
             reg(2) = IIf(Data >= 32768, Data - 65536, Data)
             Data = Value(6) + (CUShort(Value(7)) << 8)
             reg(3) = IIf(Data >= 32768, Data - 65536, Data)
-            SetTxWatchdogV = MyBase.WriteMultipleRegisters(Reg_4, 4, reg)
+            SetTxWatchdogV = MyBase.WriteMultipleRegisters(SlotOffset, 4, reg)
         End If
     End Function
     ''' <summary>
@@ -1733,27 +1733,27 @@ Public Class CANCtrl
         ' it only after Open or WriteHardwareConfig. FileMode.Open throws if the file does not
         ' exist.
         Dim DataFile As FileStream
-        Dim OneLineFormatter As BinaryFormatter
+        Dim ConfigFormatter As BinaryFormatter
 
         DataFile = New FileStream(FileName, FileMode.Open)
-        OneLineFormatter = New BinaryFormatter()
+        ConfigFormatter = New BinaryFormatter()
         ' The binder lets only ConfigTag be resolved. Any other type name in the stream throws
         ' SerializationException before an object of that type is created.
-        OneLineFormatter.Binder = New ConfigTagBinder()
+        ConfigFormatter.Binder = New ConfigTagBinder()
         Try
-            Config = OneLineFormatter.Deserialize(DataFile)
+            Config = ConfigFormatter.Deserialize(DataFile)
         Finally
             DataFile.Close()
         End Try
     End Sub
     Sub Save(ByVal FileName As String)
         Dim DataFile As FileStream
-        Dim OneLineFormatter As BinaryFormatter
+        Dim ConfigFormatter As BinaryFormatter
 
         ' FileMode.Create overwrites an existing file.
         DataFile = New FileStream(FileName, FileMode.Create)
-        OneLineFormatter = New BinaryFormatter()
-        OneLineFormatter.Serialize(DataFile, Config)
+        ConfigFormatter = New BinaryFormatter()
+        ConfigFormatter.Serialize(DataFile, Config)
         DataFile.Close()
     End Sub
 
