@@ -606,7 +606,7 @@ Public Class CANCtrl
     ''' <summary>
     ''' Sends &amp;HFF05 in the first register of an 8-register slot. The serial port is opened if
     ''' needed and closed again only if it was opened here. IamOpened and closeSignal are neither
-    ''' checked nor changed, and a zero result counts as success.
+    ''' checked nor changed, and an OK result counts as success.
     ''' </summary>
     Function ResetMCU() As Boolean
         Dim oldOpen As Boolean
@@ -627,7 +627,7 @@ Public Class CANCtrl
         reg(0) = &HFF05S
 
         result = MyBase.WriteMultipleRegisters_Sync(0, 8, reg)
-        If result = 0 Then
+        If result = Result.OK Then
             If Not oldOpen Then
                 MyBase.Close()
             End If
@@ -697,16 +697,16 @@ Public Class CANCtrl
         ' Uses function code &HE, 111 registers from &HC8, with up to four attempts in all. Only
         ' after all four fail is the port closed, and only if Open opened it.
         result = MyBase.WriteUserDefinedRegisters_Sync(&HE, &HC8, 111, reg)
-        If result <> 0 Then
+        If result <> Result.OK Then
             result = MyBase.WriteUserDefinedRegisters_Sync(&HE, &HC8, 111, reg)
         End If
-        If result <> 0 Then
+        If result <> Result.OK Then
             result = MyBase.WriteUserDefinedRegisters_Sync(&HE, &HC8, 111, reg)
         End If
-        If result <> 0 Then
+        If result <> Result.OK Then
             result = MyBase.WriteUserDefinedRegisters_Sync(&HE, &HC8, 111, reg)
         End If
-        If result <> 0 Then
+        If result <> Result.OK Then
             If Not oldOpen Then
                 MyBase.Close()
             End If
@@ -743,7 +743,7 @@ Public Class CANCtrl
         ' the write returns.
         closeSignal = True
         result = MyBase.WriteMultipleRegisters_Sync(0, 8, reg)
-        If result <> 0 Then
+        If result <> Result.OK Then
             closeSignal = False
         End If
     End Sub
@@ -801,7 +801,7 @@ Public Class CANCtrl
         ' Function code 13 reads back the block that Open and WriteHardwareConfig write with code
         ' &HE.
         result = MyBase.ReadUserDefinedRegisters_Sync(13, &HC8, 110, Config_Regs)
-        If result <> 0 Then
+        If result <> Result.OK Then
             If Not oldOpen Then
                 Try
 
@@ -854,7 +854,7 @@ Public Class CANCtrl
     End Function
     ''' <summary>
     ''' Retries only while the base reports its outgoing buffer full, holding the calling thread for
-    ''' that whole time. Success returns True; any other non-zero result ends the loop and returns
+    ''' that whole time. Success returns True; any other result ends the loop and returns
     ''' False.
     ''' </summary>
     Function CANtransmit_Sync(ByVal CANID As UInt32) As Boolean
@@ -863,7 +863,7 @@ Public Class CANCtrl
         result = Result.WriteQty_Out_Of_MasterBuffer
         Do While (result = Result.WriteQty_Out_Of_MasterBuffer)
             result = CANtransmit(CANID)
-            If result = 0 Then
+            If result = Result.OK Then
                 Return True
             End If
         Loop
@@ -912,7 +912,7 @@ Public Class CANCtrl
         result = Result.WriteQty_Out_Of_MasterBuffer
         Do While (result = Result.WriteQty_Out_Of_MasterBuffer)
             result = CANtransmit(CAN_FrameQty, CANID)
-            If result = 0 Then
+            If result = Result.OK Then
                 Return True
             End If
         Loop
@@ -985,7 +985,7 @@ Public Class CANCtrl
         result = Result.WriteQty_Out_Of_MasterBuffer
         Do While (result = Result.WriteQty_Out_Of_MasterBuffer)
             result = CANtransmit(CANID, DLC, Data)
-            If result = 0 Then
+            If result = Result.OK Then
                 Return True
             End If
         Loop
@@ -1055,7 +1055,7 @@ Public Class CANCtrl
         result = Result.WriteQty_Out_Of_MasterBuffer
         Do While (result = Result.WriteQty_Out_Of_MasterBuffer)
             result = CANtransmit(CAN_FrameQty, CANID, DLC, Data)
-            If result = 0 Then
+            If result = Result.OK Then
                 Return True
             End If
         Loop
@@ -1721,7 +1721,7 @@ Public Class CANCtrl
         result = Result.WriteQty_Out_Of_MasterBuffer
         Do While (result = Result.WriteQty_Out_Of_MasterBuffer)
             result = SetTxWatchdogV(DeviceNo, Value)
-            If result = 0 Then
+            If result = Result.OK Then
                 Return True
             End If
         Loop
@@ -1795,7 +1795,7 @@ Public Class CANCtrl
         ConfigStru2Regs()
         ' Writes 110 registers only; register 310, the enable register Open sets, is not written.
         result = MyBase.WriteUserDefinedRegisters_Sync(&HE, &HC8, 110, Config_Regs)
-        If result <> 0 Then
+        If result <> Result.OK Then
             If Not oldOpen Then
                 Try
                     MyBase.Close()
@@ -1836,7 +1836,7 @@ Public Class CANCtrl
 
         reg(0) = &H01S
         result = MyBase.WriteUserDefinedRegisters_Sync(&HE, &H12, 1, reg)
-        If result <> 0 Then
+        If result <> Result.OK Then
             If Not oldOpen Then
                 Try
 
