@@ -833,10 +833,6 @@ Public Class CANCtrl
         End If
         Dim reg(7) As Int16
         Dim RegValue As UInt16
-        Static First As Boolean = True
-        If First Then
-            First = False
-        End If
 
         ' Clears bits 31 and 29 and keeps bit 30 and the 29 ID bits. Example: &H40001234 gives
         ' register 0 = &H4000 = 16384 and a low word of &H1234 = 4660.
@@ -848,9 +844,6 @@ Public Class CANCtrl
         reg(1) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         reg(2) = &H8000S
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8, reg)
-        If CANtransmit <> Result.WriteQty_Out_Of_MasterBuffer Then
-            First = True
-        End If
     End Function
     ''' <summary>
     ''' Retries only while the base reports its outgoing buffer full, holding the calling thread for
@@ -883,10 +876,6 @@ Public Class CANCtrl
         ' Allocates 8 * CAN_FrameQty + 1 registers; only the first 8 * CAN_FrameQty are sent.
         Dim reg(CAN_FrameQty * 8) As Int16
         Dim RegValue As UInt16
-        Static First As Boolean = True
-        If First Then
-            First = False
-        End If
 
         For i As Integer = 0 To CAN_FrameQty - 1
             CANID(i) = CANID(i) And &H5FFFFFFF
@@ -897,9 +886,6 @@ Public Class CANCtrl
         Next i
 
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8 * CAN_FrameQty, reg)
-        If CANtransmit <> Result.WriteQty_Out_Of_MasterBuffer Then
-            First = True
-        End If
 
     End Function
     ''' <summary>
@@ -928,11 +914,6 @@ Public Class CANCtrl
         End If
         Dim reg(7) As Int16
         Dim RegValue As UInt16
-        Static First As Boolean = True
-
-        If First Then
-            First = False
-        End If
 
         CANID = CANID And &H5FFFFFFF
         reg(0) = (CANID >> 16) And &HFFFF
@@ -971,9 +952,6 @@ Public Class CANCtrl
             reg(6) = IIf(RegValue >= 32768, RegValue - 65536, RegValue)
         End If
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8, reg)
-        If CANtransmit <> Result.WriteQty_Out_Of_MasterBuffer Then
-            First = True
-        End If
 
     End Function
     ''' <summary>
@@ -1001,10 +979,6 @@ Public Class CANCtrl
         End If
         Dim reg(CAN_FrameQty * 8) As Int16
         Dim RegValue As UInt16
-        Static First As Boolean = True
-        If First Then
-            First = False
-        End If
         For i As Integer = 0 To CAN_FrameQty - 1
             CANID(i) = CANID(i) And &H5FFFFFFF
             reg(0 + i * 8) = (CANID(i) >> 16) And &HFFFF
@@ -1041,9 +1015,6 @@ Public Class CANCtrl
             End If
         Next i
         CANtransmit = MyBase.WriteMultipleRegisters(0, 8 * CAN_FrameQty, reg)
-        If CANtransmit <> Result.WriteQty_Out_Of_MasterBuffer Then
-            First = True
-        End If
 
     End Function
     ''' <summary>
